@@ -48,10 +48,10 @@ Module MTest
             InstallDir = "E:\vbBWWebCenter\MILELOR Create Web Picture\"
         Else
             InstallDir = args(1)
-            ' Paths below are built by plain concatenation, so InstallDir must end with a
-            ' backslash.
-            If Right(InstallDir, 1) <> "\" Then
-                InstallDir = InstallDir & "\"
+            ' Paths below are built by plain concatenation, so InstallDir must end with the
+            ' platform's directory separator.
+            If Right(InstallDir, 1) <> IO.Path.DirectorySeparatorChar Then
+                InstallDir = InstallDir & IO.Path.DirectorySeparatorChar
             End If
             'clean path.
             InstallDir = Replace(InstallDir, """", "")
@@ -68,11 +68,11 @@ Module MTest
 
         Dim bname As String = prec.bkg
         ' A bkg of 0 means no background. Otherwise the number picks a file, e.g. 3 gives
-        ' InstallDir\bkgs\bkg3.jpg.
+        ' InstallDir/bkgs/bkg3.jpg.
         If bname = 0 Then
             bname = ""
         Else
-            bname = InstallDir & "bkgs\bkg" & prec.bkg & ".jpg"
+            bname = InstallDir & "bkgs" & IO.Path.DirectorySeparatorChar & "bkg" & prec.bkg & ".jpg"
         End If
         Dim u1 = prec.ttl_text
         ' In the XML text, "^" stands for a space.
