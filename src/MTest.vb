@@ -299,8 +299,8 @@ Module MTest
     End Function
     ''' <summary>
     ''' A width or height of 0 means that side is not limited, and the other side is then written
-    ''' back through ByRef. Example: wdth 0, hght 240 and a 640x480 source give ds 0.375 and set
-    ''' wdth to 240. A source that already fits gets 1, so it is never enlarged.
+    ''' back through ByRef. Example: wdth 0, hght 240 and a 640x480 source give ds 0.5 and set
+    ''' wdth to 320. A source that already fits gets 1, so it is never enlarged.
     ''' </summary>
     Function computeScaleFactor(ByRef r As RectangleF, ByRef wdth As Integer, ByRef hght As Integer) As Decimal
         If wdth < 0 Then wdth = 0
