@@ -58,16 +58,18 @@ Public Class MTestTests
         End Using
     End Function
 
+    Private Shared Function Near(ByVal a As Color, ByVal b As Color) As Boolean
+        Return Math.Abs(CInt(a.R) - b.R) + Math.Abs(CInt(a.G) - b.G) + Math.Abs(CInt(a.B) - b.B) < 60
+    End Function
+
     Private Shared Sub AssertColor(ByVal expected As Color, ByVal actual As Color)
-        Assert.True(Math.Abs(CInt(expected.R) - actual.R) < 60 AndAlso Math.Abs(CInt(expected.G) - actual.G) < 60 AndAlso
-                    Math.Abs(CInt(expected.B) - actual.B) < 60, $"expected {expected}, got {actual}")
+        Assert.True(Near(expected, actual), $"expected {expected}, got {actual}")
     End Sub
 
     Private Shared Function HasColor(ByVal bmp As Bitmap, ByVal y0 As Integer, ByVal y1 As Integer, ByVal target As Color) As Boolean
         For y = y0 To y1
             For x = 0 To bmp.Width - 1
-                Dim c = bmp.GetPixel(x, y)
-                If Math.Abs(CInt(c.R) - target.R) + Math.Abs(CInt(c.G) - target.G) + Math.Abs(CInt(c.B) - target.B) < 60 Then Return True
+                If Near(target, bmp.GetPixel(x, y)) Then Return True
             Next
         Next
         Return False
