@@ -253,6 +253,16 @@ Module MTest
                 obr = Nothing
             End If
 
+            ' The caption and title are drawn once, before the quality loop; each pass saves the
+            ' same canvas.
+            sCap = t2
+            If sCap <> "" Then
+                drawDate(oBitmap, sCap)
+            End If
+
+            drawFStr(oBitmap, t1)
+            '
+
             ' Quality drops by 1 per pass from 85, for at most 85 passes. The first save of 25000
             ' bytes or less stops the loop. If none is that small, the quality-1 file stays.
             Dim lquality As Long = 85 'Quality starts at 85%
@@ -260,15 +270,6 @@ Module MTest
             For j = 1 To 85
                 myEncoderParameter = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, lquality)
                 myEncoderParameters.Param(0) = myEncoderParameter
-
-
-                sCap = t2
-                If sCap <> "" Then
-                    drawDate(oBitmap, sCap)
-                End If
-
-                drawFStr(oBitmap, t1)
-                '
 
                 myImageCodecInfos = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
                 For ii = 0 To myImageCodecInfos.Length - 1
@@ -798,7 +799,7 @@ Module MTest
             gr.DrawString(t, pntf, System.Drawing.Brushes.White, New RectangleF((0 + dx) * mydim, yc + (-1 + dy) * mydim, bs.Width - 0 * mydim, bs.Height), sfmt)
         End If
         gr.DrawString(t, pntf, bshd, New RectangleF((0 + dx) * mydim, yc + (0 + dy) * mydim, bs.Width - 0 * mydim - 2, bs.Height - (2 * mydim)), sfmt)
-        ' A red "TRIAL" in Arial 90 is stamped on every pass, after the title.
+        ' A red "TRIAL" in Arial 90 is stamped after the title.
         gr.DrawString("TRIAL", mfont, System.Drawing.Brushes.Red, New RectangleF(20, 160, 427, 440))
 
         tbg.Dispose()

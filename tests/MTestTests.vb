@@ -210,8 +210,25 @@ Public Class MTestTests
             Next
             bmp.Save(IO.Path.Combine(dir, "noise.png"))
         End Using
-        WriteXml(photo:="noise.png")
+        Background(1, Color.SteelBlue, Color.SteelBlue)
+        WriteXml(photo:="noise.png", bkg:=1)
         Run(2)
         Assert.InRange(New IO.FileInfo(IO.Path.Combine(dir, "newPic.jpg")).Length, 24000, 25000)
+        ' Each pass must save the same canvas: a caption drawn again darkens its black shadow.
+        Dim shadow = CaptionShadow()
+        WriteXml(bkg:=1)
+        Run(2)
+        Assert.InRange(shadow, 0, CaptionShadow() * 1.3)
     End Sub
+
+    ''' <summary>How much darker than the SteelBlue background the caption band is, in blue.</summary>
+    Private Function CaptionShadow() As Integer
+        Using pic = Picture()
+            For y = 385 To 439
+                For x = 0 To 426
+                    CaptionShadow += Math.Max(0, 110 - CInt(pic.GetPixel(x, y).B))
+                Next
+            Next
+        End Using
+    End Function
 End Class
