@@ -318,8 +318,9 @@ Module MTest
                 ds = wdth / r.Width
                 hght = CType((r.Height * ds), Integer)
             Else
-                ' With both limits set, the ratio is taken from the longer side of the source.
-                If r.Height > r.Width Then
+                ' With both limits set, the smaller of the two ratios is taken, so both sides fit.
+                ' Example: a 1000x900 source in 417x240 gives ds 240/900 and a 267x240 picture.
+                If hght / r.Height < wdth / r.Width Then
                     ds = hght / r.Height
                 Else
                     ds = wdth / r.Width

@@ -77,7 +77,7 @@ Public Class MTestTests
 
     <Theory>
     <InlineData(0, 54, 100, 320, 240)>
-    <InlineData(1, 5, 64, 417, 313)>
+    <InlineData(1, 54, 100, 320, 240)>
     <InlineData(2, 0, 60, 427, 320)>
     Public Sub FramesThePhotoInItsStyleBox(ByVal style As Integer, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer)
         WriteXml()
@@ -115,11 +115,11 @@ Public Class MTestTests
         WriteXml(bkg:=1)
         Run(7)
         Using pic = Picture()
-            For Each p In {New Point(0, 0), New Point(4, 4), New Point(426, 439), New Point(422, 435), New Point(421, 370)}
+            For Each p In {New Point(0, 0), New Point(4, 4), New Point(426, 439), New Point(422, 435), New Point(373, 300)}
                 AssertColor(Color.Black, pic.GetPixel(p.X, p.Y))
             Next
             AssertColor(Color.White, pic.GetPixel(7, 7))
-            AssertColor(Color.Yellow, pic.GetPixel(417, 370))
+            AssertColor(Color.Yellow, pic.GetPixel(369, 300))
         End Using
     End Sub
 
@@ -181,6 +181,8 @@ Public Class MTestTests
         Assert.Equal(0.375D, MTest.computeScaleFactor(New RectangleF(0, 0, 480, 640), w, h))
         Assert.Equal(0.5D, MTest.computeScaleFactor(New RectangleF(0, 0, 640, 480), w, h))
         Assert.Equal(New Size(320, 240), New Size(w, h))
+        w = 417 : h = 240
+        Assert.Equal(0.5D, MTest.computeScaleFactor(New RectangleF(0, 0, 640, 480), w, h))
         w = -1 : h = -1
         Assert.Equal(1D, MTest.computeScaleFactor(New RectangleF(0, 0, 640, 480), w, h))
         Assert.Equal(New Size(0, 0), New Size(w, h))
