@@ -201,7 +201,9 @@ Module MTest
         If p2 <> "" Then
             ' The background is stretched to the full canvas and drawn first, so the photo lands
             ' on top of it.
-            oGraphics.DrawImage(New System.Drawing.Bitmap(p2), 0, 0, 427, 440)
+            Dim bkgPic As New System.Drawing.Bitmap(p2)
+            oGraphics.DrawImage(bkgPic, 0, 0, 427, 440)
+            bkgPic.Dispose()
         End If
         '
         pxrect = New Rectangle(dest_x, dest_y, wd, ht2)
@@ -210,12 +212,15 @@ Module MTest
         If prec.pic_rot = 1 Then
             xPic.RotateFlip(RotateFlipType.Rotate90FlipNone)
             savePic(xPic, InstallDir & "~newPic.jpg")
+            xPic.Dispose()
         ElseIf prec.pic_rot = 2 Then
             xPic.RotateFlip(RotateFlipType.Rotate180FlipNone)
             savePic(xPic, InstallDir & "~newPic.jpg")
+            xPic.Dispose()
         ElseIf prec.pic_rot = 3 Then
             xPic.RotateFlip(RotateFlipType.Rotate270FlipNone)
             savePic(xPic, InstallDir & "~newPic.jpg")
+            xPic.Dispose()
         Else
             ' The source rectangle, in pixels, comes from the crop settings and is scaled into
             ' pxrect.
@@ -291,6 +296,7 @@ Module MTest
             Next j
             '
             xPic.Dispose()
+            oGraphics.Dispose()
             oBitmap.Dispose()
 
             Console.WriteLine("File: '" & uFile & "' was saved successfully.")
@@ -574,6 +580,11 @@ Module MTest
 
         gr.DrawImage(tbg, xc, yc)
         tbg.Dispose()
+        gbx.Dispose()
+        gr.Dispose()
+        pntf.Dispose()
+        bshd.Dispose()
+        bshd1.Dispose()
         drawDate = True
     End Function
 
@@ -804,6 +815,12 @@ Module MTest
         gr.DrawString("TRIAL", mfont, System.Drawing.Brushes.Red, New RectangleF(20, 160, 427, 440))
 
         tbg.Dispose()
+        gr.Dispose()
+        pntf.Dispose()
+        mfont.Dispose()
+        sfmt.Dispose()
+        bshd.Dispose()
+        bshd1.Dispose()
         drawFStr = True
 
     End Function
