@@ -186,7 +186,7 @@ Module MTest
         ' Example: ht2 240 gives y 100.
         dest_y = CInt(((ht - ht2) / 2) + (If(style = 2 Or style = 5, 0, 100)))
 
-        ' drawDate and drawFStr read imgh to place the caption below the picture and the title
+        ' drawCaption and drawTitle read imgh to place the caption below the picture and the title
         ' above it.
         imgh = ht2
 
@@ -262,10 +262,10 @@ Module MTest
             ' same canvas.
             sCap = t2
             If sCap <> "" Then
-                drawDate(oBitmap, sCap)
+                drawCaption(oBitmap, sCap)
             End If
 
-            drawFStr(oBitmap, t1)
+            drawTitle(oBitmap, t1)
             '
 
             ' Quality drops by 1 per pass from 85, for at most 85 passes. The first save of 25000
@@ -340,7 +340,7 @@ Module MTest
     ''' Draws the caption with a shadow below the picture. The text is drawn on a copy of the canvas
     ''' area under it, which is then pasted back in the same place.
     ''' </summary>
-    Public Function drawDate(ByRef bs As System.Drawing.Bitmap, ByVal t As String, Optional ByVal xc As Integer = -1, Optional ByVal yc As Integer = -1) As Boolean
+    Public Function drawCaption(ByRef bs As System.Drawing.Bitmap, ByVal t As String, Optional ByVal xc As Integer = -1, Optional ByVal yc As Integer = -1) As Boolean
 
         Dim i As Integer
         Dim k As Integer
@@ -585,14 +585,14 @@ Module MTest
         pntf.Dispose()
         bshd.Dispose()
         bshd1.Dispose()
-        drawDate = True
+        drawCaption = True
     End Function
 
     ''' <summary>
     ''' Draws the title above the picture. Font, size and colors always come from prec, so the
     ''' fname, fsize and clr arguments are replaced.
     ''' </summary>
-    Public Function drawFStr(ByRef bs As System.Drawing.Bitmap, ByVal t As String, _
+    Public Function drawTitle(ByRef bs As System.Drawing.Bitmap, ByVal t As String, _
     Optional ByVal fname As String = "Belwe Cn BT", _
     Optional ByVal md As Integer = 2, _
     Optional ByVal xc As Integer = -1, _
@@ -821,7 +821,7 @@ Module MTest
         sfmt.Dispose()
         bshd.Dispose()
         bshd1.Dispose()
-        drawFStr = True
+        drawTitle = True
 
     End Function
 
