@@ -8,8 +8,8 @@ Module MTest
     Dim oBitmap As System.Drawing.Bitmap
     Dim oGraphics As System.Drawing.Graphics
     Dim imgh As Integer
-    Dim t1 As String
-    Dim t2 As String
+    Dim titleText As String
+    Dim captionText As String
     '
     Dim cm As Integer
     Dim txth As Integer
@@ -74,12 +74,10 @@ Module MTest
         Else
             bname = InstallDir & "bkgs" & IO.Path.DirectorySeparatorChar & "bkg" & prec.bkg & ".jpg"
         End If
-        Dim u1 = prec.ttl_text
         ' In the XML text, "^" stands for a space.
-        t1 = Replace(u1, "^", " ")
+        titleText = Replace(prec.ttl_text, "^", " ")
 
-        Dim u2 = prec.cap_text
-        t2 = Replace(u2, "^", " ")
+        captionText = Replace(prec.cap_text, "^", " ")
 
         cm = 0
 
@@ -123,7 +121,6 @@ Module MTest
 
         Dim xPic As Object = New System.Drawing.Bitmap(s)
         Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
-        Dim sCap As String
         '
 
         Dim myImageCodecInfos As System.Drawing.Imaging.ImageCodecInfo()
@@ -190,7 +187,6 @@ Module MTest
         ' above it.
         imgh = ht2
 
-        sCap = ""
         ImgName = System.IO.Path.GetFileName(s)
         ' The canvas is always 427x440, whatever the style; the text code relies on these numbers.
         oBitmap = New System.Drawing.Bitmap(427, 440)
@@ -260,12 +256,11 @@ Module MTest
 
             ' The caption and title are drawn once, before the quality loop; each pass saves the
             ' same canvas.
-            sCap = t2
-            If sCap <> "" Then
-                drawCaption(oBitmap, sCap)
+            If captionText <> "" Then
+                drawCaption(oBitmap, captionText)
             End If
 
-            drawTitle(oBitmap, t1)
+            drawTitle(oBitmap, titleText)
             '
 
             ' Quality drops by 1 per pass from 85, for at most 85 passes. The first save of 25000
