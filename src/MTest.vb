@@ -359,8 +359,8 @@ Module MTest
         Dim gr1 As Integer
         Dim br1 As Integer
         Dim tbg As System.Drawing.Bitmap
-        Dim bshd As System.Drawing.SolidBrush
-        Dim bshd1 As System.Drawing.SolidBrush
+        Dim textBrush As System.Drawing.SolidBrush
+        Dim shadowBrush As System.Drawing.SolidBrush
 
 
         Dim pntf As System.Drawing.Font
@@ -427,8 +427,8 @@ Module MTest
         pwd = screc.Width
         phgt = screc.Height
 
-        bshd = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(rr, g1, b1))
-        bshd1 = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(rr1, gr1, br1))
+        textBrush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(rr, g1, b1))
+        shadowBrush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(rr1, gr1, br1))
 
         ' cap_fattr: 0 plain, 1 bold, 2 italic, 3 bold italic.
         If prec.cap_fattr = 3 Then
@@ -561,8 +561,8 @@ Module MTest
             gbx.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
             ' The shadow color goes down first at 5,5 and the text color at 6,6 on top, so the
             ' shadow shows 1 px up and to the left.
-            gbx.DrawString(t, pntf, bshd1, 5, 5)
-            gbx.DrawString(t, pntf, bshd, 6, 6)
+            gbx.DrawString(t, pntf, shadowBrush, 5, 5)
+            gbx.DrawString(t, pntf, textBrush, 6, 6)
             '
         End If
 
@@ -578,8 +578,8 @@ Module MTest
         gbx.Dispose()
         gr.Dispose()
         pntf.Dispose()
-        bshd.Dispose()
-        bshd1.Dispose()
+        textBrush.Dispose()
+        shadowBrush.Dispose()
         drawCaption = True
     End Function
 
@@ -606,8 +606,8 @@ Module MTest
         Dim gr1 As Integer
         Dim br1 As Integer
         Dim tbg As Bitmap
-        Dim bshd As SolidBrush
-        Dim bshd1 As SolidBrush
+        Dim textBrush As SolidBrush
+        Dim shadowBrush As SolidBrush
 
 
         Dim pntf As Font
@@ -733,8 +733,8 @@ Module MTest
         ag1 = CType("&H" & Mid(shcolor, 3, 2), Integer)
         ab1 = CType("&H" & Right(shcolor, 2), Integer)
         '
-        bshd = New SolidBrush(System.Drawing.Color.FromArgb(ar, ag, ab))
-        bshd1 = New SolidBrush(System.Drawing.Color.FromArgb(ar1, ag1, ab1))
+        textBrush = New SolidBrush(System.Drawing.Color.FromArgb(ar, ag, ab))
+        shadowBrush = New SolidBrush(System.Drawing.Color.FromArgb(ar1, ag1, ab1))
 
 
         'This rectangle begins printing the text 60 pixels from the left.
@@ -801,11 +801,11 @@ Module MTest
 
             ' The shadow is drawn 1 px lower. The text rectangle below is 2 px narrower, so the
             ' centered text moves 1 px left and the shadow shows down and to the right.
-            gr.DrawString(t, pntf, bshd1, New RectangleF((0 + dx) * mydim, yc + (1 + dy) * mydim, bs.Width - 0 * mydim, bs.Height), sfmt)
+            gr.DrawString(t, pntf, shadowBrush, New RectangleF((0 + dx) * mydim, yc + (1 + dy) * mydim, bs.Width - 0 * mydim, bs.Height), sfmt)
         Else
             gr.DrawString(t, pntf, System.Drawing.Brushes.White, New RectangleF((0 + dx) * mydim, yc + (-1 + dy) * mydim, bs.Width - 0 * mydim, bs.Height), sfmt)
         End If
-        gr.DrawString(t, pntf, bshd, New RectangleF((0 + dx) * mydim, yc + (0 + dy) * mydim, bs.Width - 0 * mydim - 2, bs.Height - (2 * mydim)), sfmt)
+        gr.DrawString(t, pntf, textBrush, New RectangleF((0 + dx) * mydim, yc + (0 + dy) * mydim, bs.Width - 0 * mydim - 2, bs.Height - (2 * mydim)), sfmt)
         ' A red "TRIAL" in Arial 90 is stamped after the title.
         gr.DrawString("TRIAL", mfont, System.Drawing.Brushes.Red, New RectangleF(20, 160, 427, 440))
 
@@ -814,8 +814,8 @@ Module MTest
         pntf.Dispose()
         mfont.Dispose()
         sfmt.Dispose()
-        bshd.Dispose()
-        bshd1.Dispose()
+        textBrush.Dispose()
+        shadowBrush.Dispose()
         drawTitle = True
 
     End Function
