@@ -119,7 +119,7 @@ Module MTest
         Dim ds As Decimal
         Dim qstr As String
 
-        Dim xPic As Object = New System.Drawing.Bitmap(s)
+        Dim xPic As New System.Drawing.Bitmap(s)
         Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
         '
 
@@ -157,7 +157,7 @@ Module MTest
         ' A width and height of 0 mean use the whole source image, so the crop is reset to its
         ' full bounds.
         If prec.pic_width = 0 And prec.pic_height = 0 Then
-            r = CType(xPic.GetBounds(0), RectangleF)
+            r = xPic.GetBounds(GraphicsUnit.World)
             prec.pic_left = 0
             prec.pic_top = 0
             prec.pic_width = r.Width
@@ -172,16 +172,16 @@ Module MTest
         ' computeScaleFactor takes wt and ht ByRef and may change them. Example: a 640x480 crop in
         ' a 320x240 box gives ds 0.5 and a 320x240 picture.
         ds = computeScaleFactor(r, wt, ht)
-        wd = r.Width * CType(ds, Single)
-        ht2 = r.Height * CType(ds, Single)
+        wd = r.Width * ds
+        ht2 = r.Height * ds
 
         ' This centers the picture in its box, then shifts it right by 54 px for styles 0/3, 5 px
         ' for 1/4 and 0 for 2/5. Example: wd 320 with style 0 gives x 54, so the picture spans
         ' 54..374 of the 427 px canvas.
-        dest_x = CInt(((wt - wd) / 2) + (If(style = 0 Or style = 3, 54, If(style = 1 Or style = 4, 5, 0))))
+        dest_x = ((wt - wd) / 2) + (If(style = 0 Or style = 3, 54, If(style = 1 Or style = 4, 5, 0)))
         ' Styles other than 2/5 start the box 100 px down, which leaves room for the title.
         ' Example: ht2 240 gives y 100.
-        dest_y = CInt(((ht - ht2) / 2) + (If(style = 2 Or style = 5, 0, 100)))
+        dest_y = ((ht - ht2) / 2) + (If(style = 2 Or style = 5, 0, 100))
 
         ' drawCaption and drawTitle read imgh to place the caption below the picture and the title
         ' above it.
@@ -314,10 +314,10 @@ Module MTest
         Else
             If wdth = 0 Then
                 ds = hght / r.Height
-                wdth = CType((r.Width * ds), Integer)
+                wdth = r.Width * ds
             ElseIf hght = 0 Then
                 ds = wdth / r.Width
-                hght = CType((r.Height * ds), Integer)
+                hght = r.Height * ds
             Else
                 ' With both limits set, the smaller of the two ratios is taken, so both sides fit.
                 ' Example: a 1000x900 source in 417x240 gives ds 240/900 and a 267x240 picture.
