@@ -81,19 +81,10 @@ Module MTest
 
         cm = 0
 
-        Dim isdir As Boolean
-        If IO.Directory.Exists(srcPath) Then
-            isdir = True
-        Else
-            isdir = False
-        End If
-
         ' A directory path produces no output; only an existing file is framed.
-        If isdir Then
+        If IO.Directory.Exists(srcPath) Then
         Else
-            Dim isfile As Boolean
-            isfile = IO.File.Exists(srcPath)
-            If isfile Then
+            If IO.File.Exists(srcPath) Then
                 '
                 makeDVDFrame(srcPath, bname)
             Else
@@ -104,7 +95,7 @@ Module MTest
         prec = Nothing
 
     End Sub
-    Function makeDVDFrame(ByVal s As String, ByVal p2 As String) As Boolean
+    Function makeDVDFrame(ByVal s As String, ByVal bkgFile As String) As Boolean
         Dim pxrect As Rectangle
         Dim ImgName As String
         Dim ft As Single
@@ -128,8 +119,7 @@ Module MTest
         Dim myEncoderParameter As System.Drawing.Imaging.EncoderParameter
         Dim j As Integer
 
-        Dim fll As IO.FileInfo
-        Dim sl As Long
+        Dim fileSize As Long
 
         ' These set the box the picture is scaled into for each style: 320x240, 417x240 or
         ' 427x440.
@@ -152,7 +142,7 @@ Module MTest
         Dim oHght As Integer
 
 
-        Dim defr1 As RectangleF = New RectangleF(prec.pic_left, prec.pic_top, prec.pic_width, prec.pic_height)
+        Dim cropRect As RectangleF = New RectangleF(prec.pic_left, prec.pic_top, prec.pic_width, prec.pic_height)
 
         ' A width and height of 0 mean use the whole source image, so the crop is reset to its
         ' full bounds.
@@ -163,7 +153,7 @@ Module MTest
             prec.pic_width = r.Width
             prec.pic_height = r.Height
         Else
-            r = defr1
+            r = cropRect
         End If
 
         Dim dest_x As Integer
@@ -194,10 +184,10 @@ Module MTest
         'create new Graphic
         oGraphics = Graphics.FromImage(oBitmap)
 
-        If p2 <> "" Then
+        If bkgFile <> "" Then
             ' The background is stretched to the full canvas and drawn first, so the photo lands
             ' on top of it.
-            Dim bkgPic As New System.Drawing.Bitmap(p2)
+            Dim bkgPic As New System.Drawing.Bitmap(bkgFile)
             oGraphics.DrawImage(bkgPic, 0, 0, 427, 440)
             bkgPic.Dispose()
         End If
@@ -282,11 +272,8 @@ Module MTest
                 ' disk.
                 oBitmap.Save(uFile, myImageCodecInfo, myEncoderParameters)
 
-                fll = New IO.FileInfo(uFile)
-                sl = fll.Length
-
-                fll = Nothing
-                If sl <= 25000 Then Exit For 'save file
+                fileSize = New IO.FileInfo(uFile).Length
+                If fileSize <= 25000 Then Exit For 'save file
                 lquality = lquality - 1
             Next j
             '
@@ -877,8 +864,8 @@ exitline:
     Function savePic(ByRef obmp As System.Drawing.Bitmap, ByVal fn As String) As Boolean
         Dim myImageCodecInfos As System.Drawing.Imaging.ImageCodecInfo()
         Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters()
-        Dim lQualtity As Long = 100
-        Dim myEncoderParameter As System.Drawing.Imaging.EncoderParameter = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, lQualtity)
+        Dim lQuality As Long = 100
+        Dim myEncoderParameter As System.Drawing.Imaging.EncoderParameter = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, lQuality)
         Dim myImageCodecInfo As System.Drawing.Imaging.ImageCodecInfo
         myEncoderParameters.Param(0) = myEncoderParameter
         myImageCodecInfos = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
