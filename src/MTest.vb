@@ -66,13 +66,13 @@ Module MTest
         Dim srcPath = prec.picfile
         srcPath = Replace(srcPath, """", "")
 
-        Dim bname As String = prec.bkg
+        Dim bkgFile As String = prec.bkg
         ' A bkg of 0 means no background. Otherwise the number picks a file, e.g. 3 gives
         ' InstallDir/bkgs/bkg3.jpg.
-        If bname = 0 Then
-            bname = ""
+        If bkgFile = 0 Then
+            bkgFile = ""
         Else
-            bname = InstallDir & "bkgs" & IO.Path.DirectorySeparatorChar & "bkg" & prec.bkg & ".jpg"
+            bkgFile = InstallDir & "bkgs" & IO.Path.DirectorySeparatorChar & "bkg" & prec.bkg & ".jpg"
         End If
         ' In the XML text, "^" stands for a space.
         titleText = Replace(prec.ttl_text, "^", " ")
@@ -86,7 +86,7 @@ Module MTest
         Else
             If IO.File.Exists(srcPath) Then
                 '
-                makeDVDFrame(srcPath, bname)
+                makeDVDFrame(srcPath, bkgFile)
             Else
                 Console.WriteLine("Bad File.")
                 Exit Sub
